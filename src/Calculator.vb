@@ -39,11 +39,11 @@ Public Class Calculator
 
         Dim SrcRunResults As New RunResultsData
 
-        ' A reagent key that is absent, or whose list is empty, leaves its array Nothing.
+        ' A reagent key that is absent, or whose list is Nothing or empty, leaves its array Nothing.
         ' ExecuteCalculate reads that as "no such control in this run" and produces no results for
         ' it.
         If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kminus") Then
-            If context.SourceMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+            If context.SourceMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0 Then
                 ' For Each gives no index, so i tracks the slot. Repeats keep their input order.
                 SrcRunResults.Reagents.Kminus = New MeasureData(context.SourceMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                 Dim i As Integer = 0
@@ -113,7 +113,7 @@ Public Class Calculator
 
         ' Same mapping as the Kminus block, for the Kplus repeats.
         If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kplus") Then
-            If context.SourceMeasuredValues.ReagentValues("Kplus") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("Kplus").Count > 0 Then
+            If context.SourceMeasuredValues.ReagentValues("Kplus") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("Kplus").Count > 0 Then
                 SrcRunResults.Reagents.Kplus = New MeasureData(context.SourceMeasuredValues.ReagentValues("Kplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.SourceMeasuredValues.ReagentValues("Kplus")
@@ -167,7 +167,7 @@ Public Class Calculator
         End If
         ' Same mapping, for the Bminus repeats.
         If context.SourceMeasuredValues.ReagentValues.ContainsKey("Bminus") Then
-            If context.SourceMeasuredValues.ReagentValues("Bminus") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("Bminus").Count > 0 Then
+            If context.SourceMeasuredValues.ReagentValues("Bminus") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("Bminus").Count > 0 Then
                 SrcRunResults.Reagents.Bminus = New MeasureData(context.SourceMeasuredValues.ReagentValues("Bminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.SourceMeasuredValues.ReagentValues("Bminus")
@@ -222,7 +222,7 @@ Public Class Calculator
         ' Same mapping, for the Bplus repeats. It runs regardless of UseControlBplus, since that
         ' setting is applied only in ExecuteCalculate.
         If context.SourceMeasuredValues.ReagentValues.ContainsKey("Bplus") Then
-            If context.SourceMeasuredValues.ReagentValues("Bplus") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("Bplus").Count > 0 Then
+            If context.SourceMeasuredValues.ReagentValues("Bplus") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("Bplus").Count > 0 Then
                 SrcRunResults.Reagents.Bplus = New MeasureData(context.SourceMeasuredValues.ReagentValues("Bplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.SourceMeasuredValues.ReagentValues("Bplus")
@@ -350,7 +350,7 @@ Public Class Calculator
         Dim ProcessedMesRunResults As New RunResultsData
 
         If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kminus") Then
-            If context.ProcessedMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+            If context.ProcessedMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0 Then
                 ProcessedMesRunResults.Reagents.Kminus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.ProcessedMeasuredValues.ReagentValues("Kminus")
@@ -404,7 +404,7 @@ Public Class Calculator
         End If
 
         If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kplus") Then
-            If context.ProcessedMeasuredValues.ReagentValues("Kplus") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("Kplus").Count > 0 Then
+            If context.ProcessedMeasuredValues.ReagentValues("Kplus") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("Kplus").Count > 0 Then
                 ProcessedMesRunResults.Reagents.Kplus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("Kplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.ProcessedMeasuredValues.ReagentValues("Kplus")
@@ -457,7 +457,7 @@ Public Class Calculator
             End If
         End If
         If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Bminus") Then
-            If context.ProcessedMeasuredValues.ReagentValues("Bminus") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("Bminus").Count > 0 Then
+            If context.ProcessedMeasuredValues.ReagentValues("Bminus") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("Bminus").Count > 0 Then
                 ProcessedMesRunResults.Reagents.Bminus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("Bminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.ProcessedMeasuredValues.ReagentValues("Bminus")
@@ -510,7 +510,7 @@ Public Class Calculator
             End If
         End If
         If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Bplus") Then
-            If context.ProcessedMeasuredValues.ReagentValues("Bplus") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("Bplus").Count > 0 Then
+            If context.ProcessedMeasuredValues.ReagentValues("Bplus") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("Bplus").Count > 0 Then
                 ProcessedMesRunResults.Reagents.Bplus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("Bplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.ProcessedMeasuredValues.ReagentValues("Bplus")
@@ -633,7 +633,7 @@ Public Class Calculator
         Dim FiltMesRunResults As New RunResultsData
 
         If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kminus") Then
-            If context.FilteredMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+            If context.FilteredMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0 Then
                 FiltMesRunResults.Reagents.Kminus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.FilteredMeasuredValues.ReagentValues("Kminus")
@@ -687,7 +687,7 @@ Public Class Calculator
         End If
 
         If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kplus") Then
-            If context.FilteredMeasuredValues.ReagentValues("Kplus") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("Kplus").Count > 0 Then
+            If context.FilteredMeasuredValues.ReagentValues("Kplus") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("Kplus").Count > 0 Then
                 FiltMesRunResults.Reagents.Kplus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("Kplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.FilteredMeasuredValues.ReagentValues("Kplus")
@@ -740,7 +740,7 @@ Public Class Calculator
             End If
         End If
         If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Bminus") Then
-            If context.FilteredMeasuredValues.ReagentValues("Bminus") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("Bminus").Count > 0 Then
+            If context.FilteredMeasuredValues.ReagentValues("Bminus") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("Bminus").Count > 0 Then
                 FiltMesRunResults.Reagents.Bminus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("Bminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.FilteredMeasuredValues.ReagentValues("Bminus")
@@ -793,7 +793,7 @@ Public Class Calculator
             End If
         End If
         If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Bplus") Then
-            If context.FilteredMeasuredValues.ReagentValues("Bplus") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("Bplus").Count > 0 Then
+            If context.FilteredMeasuredValues.ReagentValues("Bplus") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("Bplus").Count > 0 Then
                 FiltMesRunResults.Reagents.Bplus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("Bplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each item In context.FilteredMeasuredValues.ReagentValues("Bplus")

@@ -70,6 +70,10 @@ Public Class CalculatorTests
         AddRepeat(context.FilteredMeasuredValues, "Kplus", 25.0, 24.0)
         AddSample(context.FilteredMeasuredValues, None, 26.0)
         AddSample(context.FilteredMeasuredValues, 24.0, 26.0)
+        ' A control whose list is Nothing counts as absent in every set.
+        For Each values In {context.SourceMeasuredValues, context.ProcessedMeasuredValues, context.FilteredMeasuredValues}
+            values.ReagentValues.Add("Bminus", Nothing)
+        Next
 
         Dim result = Run(context)
 
