@@ -1483,7 +1483,7 @@ Public Class Calculator
         ''' The zero value of E_RunStatus. ExecuteCalculate sets it again at the start and changes
         ''' it only for missing data.
         ''' </summary>
-        Public RunStatus As CalculationLib.E_RunStatus = CType(Nothing, CalculationLib.E_RunStatus)
+        Public RunStatus As CalculationLib.E_RunStatus
         Public RunComment1 As String
         Public RunComment2 As String
     End Class
@@ -1502,7 +1502,7 @@ Public Class Calculator
 #Region "Начало"
 
         ' The zero value of E_RunStatus. Only the no-data path gives RunStatus another value.
-        EndResults.RunStatus = CType(Nothing, CalculationLib.E_RunStatus)
+        EndResults.RunStatus = Nothing
         Dim existCt As Boolean = False
         ' Or evaluates every call, so all four reagent arrays are scanned even after a hit. Bplus
         ' is part of this check whether or not UseControlBplus enables its evaluation.
