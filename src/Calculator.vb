@@ -99,9 +99,9 @@ Public Class Calculator
                         End If
                         ' PointData keeps this dictionary itself and fills Green and Orange from
                         ' it once. MixName must be "Mix1" for the lookup in CreateEndResult.
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     ' The reagent MeasureData finds Mix1 through its own dictionary. An empty
                     ' points dictionary leaves Mix1 Nothing.
@@ -156,9 +156,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     SrcRunResults.Reagents.Kplus(i) = New MeasureData(points)
                     i += 1
@@ -210,9 +210,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     SrcRunResults.Reagents.Bminus(i) = New MeasureData(points)
                     i += 1
@@ -265,9 +265,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     SrcRunResults.Reagents.Bplus(i) = New MeasureData(points)
                     i += 1
@@ -318,9 +318,9 @@ Public Class Calculator
                     End If
                     channelData1.Add("Orange", i_Orange)
                 End If
-                Dim x As New PointData(channelData1)
-                x.MixName = "Mix1"
-                points.Add("Mix1", x)
+                Dim mixPoint As New PointData(channelData1)
+                mixPoint.MixName = "Mix1"
+                points.Add("Mix1", mixPoint)
             End If
             ' The constructor picks up Mix1 from points. Age, Sex and Biomaterial are set
             ' afterwards.
@@ -393,9 +393,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     ProcessedMesRunResults.Reagents.Kminus(i) = New MeasureData(points)
                     i += 1
@@ -447,9 +447,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     ProcessedMesRunResults.Reagents.Kplus(i) = New MeasureData(points)
                     i += 1
@@ -500,9 +500,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     ProcessedMesRunResults.Reagents.Bminus(i) = New MeasureData(points)
                     i += 1
@@ -553,9 +553,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     ProcessedMesRunResults.Reagents.Bplus(i) = New MeasureData(points)
                     i += 1
@@ -605,9 +605,9 @@ Public Class Calculator
                     End If
                     channelData1.Add("Orange", i_Orange)
                 End If
-                Dim x As New PointData(channelData1)
-                x.MixName = "Mix1"
-                points.Add("Mix1", x)
+                Dim mixPoint As New PointData(channelData1)
+                mixPoint.MixName = "Mix1"
+                points.Add("Mix1", mixPoint)
             End If
             ProcessedMesRunResults.Samples(k) = New SampleMeasureData(points)
             ProcessedMesRunResults.Samples(k).Age = item.Age
@@ -676,9 +676,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     FiltMesRunResults.Reagents.Kminus(i) = New MeasureData(points)
                     i += 1
@@ -730,9 +730,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     FiltMesRunResults.Reagents.Kplus(i) = New MeasureData(points)
                     i += 1
@@ -783,9 +783,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     FiltMesRunResults.Reagents.Bminus(i) = New MeasureData(points)
                     i += 1
@@ -836,9 +836,9 @@ Public Class Calculator
                             End If
                             channelData1.Add("Orange", i_Orange)
                         End If
-                        Dim x As New PointData(channelData1)
-                        x.MixName = "Mix1"
-                        points.Add("Mix1", x)
+                        Dim mixPoint As New PointData(channelData1)
+                        mixPoint.MixName = "Mix1"
+                        points.Add("Mix1", mixPoint)
                     End If
                     FiltMesRunResults.Reagents.Bplus(i) = New MeasureData(points)
                     i += 1
@@ -888,9 +888,9 @@ Public Class Calculator
                     End If
                     channelData1.Add("Orange", i_Orange)
                 End If
-                Dim x As New PointData(channelData1)
-                x.MixName = "Mix1"
-                points.Add("Mix1", x)
+                Dim mixPoint As New PointData(channelData1)
+                mixPoint.MixName = "Mix1"
+                points.Add("Mix1", mixPoint)
             End If
             FiltMesRunResults.Samples(k) = New SampleMeasureData(points)
             FiltMesRunResults.Samples(k).Age = item.Age
@@ -1786,15 +1786,15 @@ Public Class Calculator
     ''' </summary>
     Public Function CreateEndResult(ByVal MeasureValues As MeasureData) As EndResultData
         Dim EndResult As New EndResultData
-        For Each mr As PointData In MeasureValues.All.Values
-            If mr IsNot Nothing Then
-                For Each k As ChannelData In mr.All.Values
-                    If k IsNot Nothing Then
-                        ' Requires mr.MixName to be "Mix1", k.Info to be set, and k.Info.Name to
+        For Each pd As PointData In MeasureValues.All.Values
+            If pd IsNot Nothing Then
+                For Each cd As ChannelData In pd.All.Values
+                    If cd IsNot Nothing Then
+                        ' Requires pd.MixName to be "Mix1", cd.Info to be set, and cd.Info.Name to
                         ' be "Green" or "Orange". These keys index fixed dictionaries. The write
                         ' goes through All into the same object that the Green or Orange field
                         ' exposes.
-                        EndResult.AdditionalResults.Mixes.All(mr.MixName).Channels.All(k.Info.Name).Ct = k.Ct
+                        EndResult.AdditionalResults.Mixes.All(pd.MixName).Channels.All(cd.Info.Name).Ct = cd.Ct
                     End If
                 Next
             End If
